@@ -1,0 +1,19 @@
+Imports SolbeLia.CustomWorks.Application
+
+Module Module1
+
+    Function Main(ByVal arguments() As String) As Integer
+        Dim name = GetType(Module1).Assembly.GetName.Name
+        ' An assembly named "A.B.Tool" reports as "Tool".
+        InitializeUsageProxy(name.Split("."c).Last, My.Application.Info.Version, Nothing, Nothing)
+        Try
+            Using pvUsageProxy As New UsageProxy.CustomWorks6.CommandLineApplication(My.Application.Info.Version.ToString)
+                Return CInt((New CommandLineApplication()).Run(arguments))
+            End Using
+        Finally
+            ' Runs even when Run throws, after the Using has disposed pvUsageProxy.
+            TerminateUsageProxy()
+        End Try
+    End Function
+
+End Module
