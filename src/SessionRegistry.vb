@@ -96,7 +96,7 @@ Public Class SessionRegistry
     Private Sub SetValue(subKey As String, valueName As String, value As Object)
         ' Every value is written as REG_SZ, so numbers and booleans are kept as their ToString
         ' text, e.g. "-1" or "True". The Get helpers parse that text back.
-        Microsoft.Win32.Registry.SetValue(_baseKey & subKey, valueName, value, Microsoft.Win32.RegistryValueKind.String)
+        Microsoft.Win32.Registry.SetValue(_baseKey & subKey, valueName, Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture), Microsoft.Win32.RegistryValueKind.String)
     End Sub
 
     Private Sub SetString(subkey As String, valueName As String, value As String)
