@@ -235,6 +235,12 @@ Public Class CommandLineApplication
 
 
         _traceLevel = requestedTraceLevel
+
+        If Not String.IsNullOrEmpty(logFileName) Then
+            _logFileName = logFileName
+            _log = New XDocument(New XElement("Log"))
+        End If
+
         ' Must be set before the application thread starts, because InitializeServices reads it
         ' when it creates the services.
         _serviceOptions = New ServiceOptions() With {.UseCadSession = useCadSession, .UseFileSystem = True}
@@ -1222,6 +1228,8 @@ Public Class CommandLineApplication
         Else
             Console.WriteLine(ex.ToString() & vbCrLf & ex.StackTrace)
         End If
+
+        _exitCode = ExitCode.Error
 
         If _log IsNot Nothing Then
             _log.Root.Add(CreateExceptionElement(ex))
