@@ -24,14 +24,12 @@ End Class
 Public Class Services
     Implements IDisposable
 
-    Private ReadOnly _application As Profile.Application
     Private ReadOnly _options As ServiceOptions
     Private ReadOnly _session As CadSession
     Private ReadOnly _sessionStarted As Boolean
     Private ReadOnly _vault As New VaultClient
 
     Public Sub New(application As Profile.Application, options As ServiceOptions)
-        _application = application
         _options = options
 
         If options.UseCadSession Then

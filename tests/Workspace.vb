@@ -59,12 +59,34 @@ Public Class Workspace
         Dim console = System.Console.Out
         System.Console.SetOut(output)
         Try
-            Dim code = New CommandLineApplication().Run({"--profile-path", Item("profile.xml")}.Concat(arguments).ToArray())
+            Dim allArguments = {"--profile-path", Item("profile.xml")}.Concat(arguments).ToArray()
+            Dim code = Task.Factory.StartNew(Function() New CommandLineApplication().Run(allArguments), Threading.CancellationToken.None, TaskCreationOptions.None, New ThreadPerTaskScheduler).Result
             Return (code, output.ToString())
         Finally
             System.Console.SetOut(console)
         End Try
     End Function
+
+    ''' <summary>
+    ''' Runs each task on a thread of its own. The host names the thread of its application task, and
+    ''' a thread's name can be set only once: the tests run the host many times in one process.
+    ''' </summary>
+    Private Class ThreadPerTaskScheduler
+        Inherits TaskScheduler
+
+        Protected Overrides Sub QueueTask(task As Task)
+            Dim thread As New Threading.Thread(Sub() TryExecuteTask(task))
+            thread.Start()
+        End Sub
+
+        Protected Overrides Function TryExecuteTaskInline(task As Task, taskWasPreviouslyQueued As Boolean) As Boolean
+            Return False
+        End Function
+
+        Protected Overrides Function GetScheduledTasks() As IEnumerable(Of Task)
+            Return Enumerable.Empty(Of Task)()
+        End Function
+    End Class
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Directory.Delete(Root, True)
