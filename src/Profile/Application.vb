@@ -71,7 +71,6 @@ Namespace Profile
         End Sub
 
         Public Sub TerminateApplication()
-            RunPendingTasks()
             ActivateHomeMode()
             _profile = Nothing
         End Sub
