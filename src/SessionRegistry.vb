@@ -84,10 +84,11 @@ Public Class SessionRegistry
 
     ''' <summary>
     ''' Any exception while reading, such as denied access, gives back defaultValue.
+    ''' So does a key that does not exist yet, for which Registry.GetValue gives back Nothing.
     ''' </summary>
     Private Function GetValue(subkey As String, valueName As String, defaultValue As Object) As Object
         Try
-            Return Microsoft.Win32.Registry.GetValue(_baseKey & subkey, valueName, defaultValue)
+            Return If(Microsoft.Win32.Registry.GetValue(_baseKey & subkey, valueName, defaultValue), defaultValue)
         Catch ex As Exception
             Return defaultValue
         End Try
