@@ -922,7 +922,11 @@ Public Class CommandLineApplication
             ' Invoke runs the matching action synchronously, so _exitCode holds that action's
             ' outcome when it is read below.
             Dim actions = root.Parse(_arguments)
-            actions.Invoke()
+            ' A parse error, such as a missing required option, runs no action: Invoke then gives
+            ' back nonzero.
+            If actions.Invoke() <> 0 Then
+                _exitCode = ExitCode.Error
+            End If
 
             result = _exitCode
 

@@ -5,6 +5,7 @@ Public Class HostTests
     <Fact>
     Public Sub SessionsAreCreatedUsedAndPurged()
         Using w As New Workspace
+            Assert.Equal(ExitCode.Error, w.Run("CreateSession").Code)
             Assert.Equal(ExitCode.Success, w.Run("CreateSession", "--target-directory", w.Item("sessions")).Code)
             Dim registry As New SessionRegistry
             Dim sessionPath = w.Item("sessions/" & registry.CurrentSession)
