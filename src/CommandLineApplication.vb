@@ -162,9 +162,11 @@ Public Class CommandLineApplication
 
             registry.DeleteSession(sessionId)
 
-            ' The current session is cleared whichever session id was purged.
-            registry.CurrentSession = String.Empty
-            registry.CurrentSessionPath = String.Empty
+            ' The current session is cleared only when it is the session purged.
+            If sessionId = registry.CurrentSession Then
+                registry.CurrentSession = String.Empty
+                registry.CurrentSessionPath = String.Empty
+            End If
 
             ' The directory may already be gone. Delete with True removes it with all its
             ' contents.
