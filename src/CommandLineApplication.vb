@@ -202,17 +202,18 @@ Public Class CommandLineApplication
             Dim sessionName As String = sessionId.ToString()
             Dim sessionPath As String = System.IO.Path.Combine(targetDirectory.FullName, sessionName)
 
+            ' CreateDirectory also creates any missing parents of the target directory. It comes
+            ' before the registry, so a directory that can't be created leaves no session behind.
+            If Not System.IO.Directory.Exists(sessionPath) Then
+                System.IO.Directory.CreateDirectory(sessionPath)
+            End If
+
             registry.CreateSession(sessionName, sessionPath)
             ' -1 marks the session's exit code as not yet known.
             registry.CurrentSessionExitCode = -1
 
             registry.CurrentSession = sessionName
             registry.CurrentSessionPath = sessionPath
-
-            ' CreateDirectory also creates any missing parents of the target directory.
-            If Not System.IO.Directory.Exists(sessionPath) Then
-                System.IO.Directory.CreateDirectory(sessionPath)
-            End If
 
             Console.WriteLine("Created session: {0}", sessionName)
             Console.WriteLine("Session path: {0}", sessionPath)
