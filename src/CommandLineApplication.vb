@@ -563,7 +563,7 @@ Public Class CommandLineApplication
                     }
                 ExportTableCommand.Options.Add(tableNameOption)
 
-                Dim documentToOpenOption As New [Option](Of FileInfo)("--document-To-export", {"-document", "-doc", "-d"}) With {
+                Dim documentToOpenOption As New [Option](Of FileInfo)("--document-to-export", {"-document", "-doc", "-d"}) With {
                     .HelpName = "Document To Export",
                     .Description = "Document to export. If not defined, active document is exported."
                     }
