@@ -24,15 +24,10 @@ Namespace SolbeLia.Library
     ''' Holds the modes of an application. The application registers none with the console host.
     ''' </summary>
     Public Class ModeFactory
-        Private ReadOnly _application As Object
-        Private _hostName As String
-
         Public Sub New(application As Object)
-            _application = application
         End Sub
 
         Public Sub Initialize(hostName As String)
-            _hostName = hostName
         End Sub
     End Class
 
@@ -48,11 +43,9 @@ Namespace SolbeLia.Library
     ''' Holds the sequencers of an application by key. The application registers none with the console host.
     ''' </summary>
     Public Class ApplicationSequencerFactory
-        Private ReadOnly _application As Object
         Private ReadOnly _sequencers As New Dictionary(Of IApplicationSequencerDescriptor, Func(Of IApplicationSequencer))
 
         Public Sub New(application As Object)
-            _application = application
         End Sub
 
         Public Sub Initialize()
