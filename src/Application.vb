@@ -20,7 +20,7 @@ Module EntryPoint
             registry.CurrentSessionExitCode = ExitCode.Error
         Catch ex As System.Exception
             Console.WriteLine("Failed to initialize settings: " & ex.Message)
-            Return -1
+            Return ExitCode.Error
         End Try
 
         Try
@@ -33,21 +33,19 @@ Module EntryPoint
                 Nothing)
         Catch ex As System.Exception
             ' Returns before the Finally below, so TerminateUsageProxy is not called here.
-            Return -1
+            Return ExitCode.Error
         End Try
 
         Try
             Using New UsageProxy.CustomWorks6.CommandLineApplication(My.Application.Info.Version.ToString)
-                Dim cadLine As New SolbeLia.CustomWorks.CommandLineApplication
-                Dim runResult As SolbeLia.CustomWorks.ExitCode
+                Dim cadLine As New CommandLineApplication
+                Dim runResult As ExitCode = cadLine.Run(arguments)
 
-                runResult = cadLine.Run(arguments)
                 If registry IsNot Nothing Then
-                    registry.CurrentSessionExitCode =
-                        CType(runResult, Integer)
+                    registry.CurrentSessionExitCode = runResult
                 End If
                 Console.WriteLine("Exit code = " & CType(runResult, Integer))
-                Return CType(runResult, Integer)
+                Return runResult
             End Using
         Finally
             ' Runs even when Run throws.

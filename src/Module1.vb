@@ -7,11 +7,11 @@ Module Module1
         ' An assembly named "A.B.Tool" reports as "Tool".
         InitializeUsageProxy(name.Split("."c).Last, My.Application.Info.Version, Nothing, Nothing)
         Try
-            Using pvUsageProxy As New UsageProxy.CustomWorks6.CommandLineApplication(My.Application.Info.Version.ToString)
-                Return CInt((New CommandLineApplication()).Run(arguments))
+            Using New UsageProxy.CustomWorks6.CommandLineApplication(My.Application.Info.Version.ToString)
+                Return New CommandLineApplication().Run(arguments)
             End Using
         Finally
-            ' Runs even when Run throws, after the Using has disposed pvUsageProxy.
+            ' Runs even when Run throws, after the Using has disposed the usage proxy.
             TerminateUsageProxy()
         End Try
     End Function
