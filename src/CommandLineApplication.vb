@@ -92,13 +92,12 @@ Public Class CommandLineApplication
         ' Order matters. The feed subscription comes first so messages raised during
         ' initialization are printed. Host services are created before the application's, and
         ' termination below runs in reverse order.
-        _application = New Application(DirectCast(Me, IApplicationHost))
+        _application = New Application(Me)
 
         ' Passes feeds above Off and at or below the requested level. With Warning, for example,
         ' Error and Warning feeds are printed and Info and Verbose are dropped.
         Dim feed = _application _
-            .Where(Function(f) f.Level > TraceLevel.Off And f.Level <= _traceLevel) _
-            .Select(Function(f) f)
+            .Where(Function(f) f.Level > TraceLevel.Off And f.Level <= _traceLevel)
 
         _applicationSubscription = feed.Subscribe(AddressOf OnNext)
 
@@ -209,8 +208,8 @@ Public Class CommandLineApplication
             End If
 
             registry.CreateSession(sessionName, sessionPath)
-            ' -1 marks the session's exit code as not yet known.
-            registry.CurrentSessionExitCode = -1
+            ' The session's exit code stays Error until a run completes and records its own.
+            registry.CurrentSessionExitCode = ExitCode.Error
 
             registry.CurrentSession = sessionName
             registry.CurrentSessionPath = sessionPath
@@ -288,13 +287,11 @@ Public Class CommandLineApplication
                                  End Try
                              End Sub
 
-        Dim cancellationSource As System.Threading.CancellationTokenSource
-        cancellationSource = New System.Threading.CancellationTokenSource()
+        Dim cancellationSource As New System.Threading.CancellationTokenSource()
 
-        Dim applicationTask As System.Threading.Tasks.Task
         ' The application runs on its own task so this thread stays free to watch the keyboard.
         ' The task is only created here and starts at Start below.
-        applicationTask = New System.Threading.Tasks.Task(
+        Dim applicationTask As New System.Threading.Tasks.Task(
             Sub()
                 System.Threading.Thread.CurrentThread.Name = "Application thread"
                 RunApplication(cancellationSource.Token, callbackAction)
@@ -615,8 +612,7 @@ Public Class CommandLineApplication
                                         app.PrepareVaultOperation(t, parsed.GetValue(vaultNameOption), parsed.GetValue(vaultUserNameOption), parsed.GetValue(vaultPasswordOption), parsed.GetValue(documentToOpenOption), parsed.GetValue(vaultGetLatestVersionOption))
                                     End If
 
-                                    Dim ExportTableTask As Threading.Tasks.Task(Of ExportResult) = Nothing
-                                    ExportTableTask = app.ExportTable(t, parsed.GetValue(ModeNameOption), parsed.GetValue(tableNameOption), parsed.GetValue(ExportNameOption), parsed.GetValue(resultFileNameOption), parsed.GetValue(documentToOpenOption), parsed.GetValue(targetDirectoryOption))
+                                    Dim ExportTableTask As Threading.Tasks.Task(Of ExportResult) = app.ExportTable(t, parsed.GetValue(ModeNameOption), parsed.GetValue(tableNameOption), parsed.GetValue(ExportNameOption), parsed.GetValue(resultFileNameOption), parsed.GetValue(documentToOpenOption), parsed.GetValue(targetDirectoryOption))
 
                                     ' Waits in 150 ms slices and pumps events on this thread
                                     ' between them. Work that depends on this thread's message
@@ -1065,7 +1061,7 @@ Public Class CommandLineApplication
 
         For Each descriptor As IApplicationSequencerDescriptor In _sequencerFactory.GetAvailableSequencers
             If descriptor.Key.Equals(_modeKey, StringComparison.InvariantCultureIgnoreCase) Then
-                _modeKey = CStr(descriptor.Key)
+                _modeKey = descriptor.Key
                 found = True
 
                 Exit For
@@ -1110,8 +1106,7 @@ Public Class CommandLineApplication
         _sequencer = sequencer
 
         Dim sequencerFeed As IObservable(Of IFeed) = _sequencer _
-            .Where(Function(f) f.Level <= _traceLevel) _
-            .Select(Function(f) f)
+            .Where(Function(f) f.Level <= _traceLevel)
 
         ' Subscribes this instance, so OnCompleted and OnError release the sequencer and shut down
         ' the message pump.
@@ -1135,9 +1130,7 @@ Public Class CommandLineApplication
 
         Console.WriteLine("Available modes:")
 
-        Dim descriptors As IApplicationSequencerDescriptor()
-
-        descriptors = _sequencerFactory.GetAvailableSequencers()
+        Dim descriptors As IApplicationSequencerDescriptor() = _sequencerFactory.GetAvailableSequencers()
 
         For Each lDescriptor As IApplicationSequencerDescriptor In descriptors
             Console.WriteLine(lDescriptor.Key)
@@ -1151,8 +1144,8 @@ Public Class CommandLineApplication
 
         ' Parameters are listed in two groups, each entry as "-Name (TypeName)" followed by its
         ' description and an example.
-        Dim mandatoryParameters = params.Where(Function(p) p.Mandatory).Select(Function(p) p)
-        Dim optionalParameters = params.Where(Function(p) Not p.Mandatory).Select(Function(p) p)
+        Dim mandatoryParameters = params.Where(Function(p) p.Mandatory)
+        Dim optionalParameters = params.Where(Function(p) Not p.Mandatory)
 
         If mandatoryParameters.Count > 0 Then
             Console.WriteLine()
@@ -1291,7 +1284,6 @@ Public Class CommandLineApplication
     ''' factory that matches T is returned before the general services are asked.
     ''' </summary>
     Public Function GetService(Of T As Class)() As T Implements IApplicationHost.GetService
-        GetService = Nothing
         For Each lService In New Object() {_modeFactory, _sequencerFactory}
 
             If GetType(T).IsAssignableFrom(lService.GetType()) Then
