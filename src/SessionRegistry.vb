@@ -63,7 +63,7 @@ Public Class SessionRegistry
 
     Public Property CurrentSessionExitCode() As Integer
         Get
-            Return GetInt("", "CurrentSessionExitCode", -1)
+            Return GetInt("", "CurrentSessionExitCode", ExitCode.Error)
         End Get
         Set(value As Integer)
             SetInt("", "CurrentSessionExitCode", value)
@@ -110,8 +110,7 @@ Public Class SessionRegistry
     End Function
 
     Private Sub SetDouble(subkey As String, valueName As String, value As Double)
-        Dim val = Convert.ToDouble(value, System.Globalization.CultureInfo.InvariantCulture)
-        SetValue(subkey, valueName, val)
+        SetValue(subkey, valueName, value)
     End Sub
 
     Private Function GetDouble(subkey As String, valueName As String, defaultValue As Double) As Double
@@ -119,8 +118,7 @@ Public Class SessionRegistry
     End Function
 
     Private Sub SetBool(subkey As String, valueName As String, value As Boolean)
-        Dim val = Convert.ToBoolean(value, System.Globalization.CultureInfo.InvariantCulture)
-        SetValue(subkey, valueName, val)
+        SetValue(subkey, valueName, value)
     End Sub
 
     Private Function GetBool(subkey As String, valueName As String, defaultValue As Boolean) As Boolean
@@ -128,8 +126,7 @@ Public Class SessionRegistry
     End Function
 
     Private Sub SetInt(subkey As String, valueName As String, value As Integer)
-        Dim val = Convert.ToInt32(value, System.Globalization.CultureInfo.InvariantCulture)
-        SetValue(subkey, valueName, val)
+        SetValue(subkey, valueName, value)
     End Sub
 
     Private Function GetInt(subkey As String, valueName As String, defaultValue As Integer) As Integer
